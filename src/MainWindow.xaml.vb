@@ -81,9 +81,9 @@ Class MainWindow
         WriteInfo(".NET Version " & System.Environment.Version.ToString())
 
         ' Branches are tested in order, so the two named-edition checks must stay ahead of the
-        ' generic 6.0 branch.
+        ' generic branches. Windows 7 reports 6.1.
         If (sMajor.ToString() = "6") And _
-            (sMinor.ToString = "0") And _
+            (sMinor.ToString = "1") And _
             sWindowsVersion.Contains("Windows 7") Then
 
             WriteInfo("Hotfix Q2552896 installed")
@@ -271,10 +271,10 @@ Class MainWindow
                         messagepath = "MAXERROR"
                     ElseIf System.IO.Directory.Exists("\\" & ao.Object(n).Name & "\Shared SignalMonitor Config") Then
                         messagepath = "ERROR"
-                    ElseIf System.IO.Directory.Exists("\\" & ao.Object(n).Name & "\templates") Then
-                        messagepath = "WARNING"
                     ElseIf System.IO.Directory.Exists("\\" & ao.Object(n).Name & "\Shared Graphic Editor Data") Then
                         messagepath = "MAXERROR"
+                    ElseIf System.IO.Directory.Exists("\\" & ao.Object(n).Name & "\templates") Then
+                        messagepath = "WARNING"
                     End If
                 End If
 
@@ -467,10 +467,13 @@ Class MainWindow
             Dim SearchPath As String
 
             For Each SearchPath In SearchPaths
-                Dim AssemblyPath As String = SearchPath & "\" & AssemblyNamePart & ".dll"
-                If System.IO.File.Exists(AssemblyPath) Then
-                    ' Loads the first file found as <folder>\<name>.dll.
-                    Return Assembly.LoadFrom(AssemblyPath)
+                ' The GAC keeps each assembly as <folder>\<name>\<version>_<culture>_<token>\<name>.dll.
+                Dim AssemblyDir As String = SearchPath & "\" & AssemblyNamePart
+                If System.IO.Directory.Exists(AssemblyDir) Then
+                    For Each AssemblyPath As String In System.IO.Directory.GetFiles(AssemblyDir, AssemblyNamePart & ".dll", SearchOption.AllDirectories)
+                        ' Loads the first file found, whatever its version.
+                        Return Assembly.LoadFrom(AssemblyPath)
+                    Next
                 End If
             Next
         Catch
