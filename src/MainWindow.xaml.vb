@@ -65,15 +65,11 @@ Class MainWindow
 
         Dim query As ManagementObjectSearcher
 
-        Dim share As String = Nothing
-
         Dim sWindowsVersion As String = My.Computer.Info.OSFullName
         ' Falls back to "?" so the Contains calls below always have a string to test.
         If sWindowsVersion Is Nothing Then sWindowsVersion = "?"
         sMajor = System.Environment.OSVersion.Version.Major
         sMinor = System.Environment.OSVersion.Version.Minor
-        Dim sBuild As String = System.Environment.OSVersion.Version.MajorRevision
-        Dim sRevision As String = System.Environment.OSVersion.Version.MinorRevision
         WriteInfo("")
         WriteInfo(My.Computer.Info.OSFullName)
         WriteInfo(My.Computer.Info.OSVersion)
@@ -411,14 +407,12 @@ Class MainWindow
         ' Pads the file name to 130 characters, then adds the date and file-version columns.
         Dim msg As String = fName.PadRight(130)
         Dim filever As FileVersionInfo
-        Dim filedate As DateTime
 
         Try
             ' An empty checkPath means the file was not found anywhere in the list.
             If checkPath = "" Then
                 assDate = "NOT_EXISTS"
             Else
-                filedate = System.IO.File.GetLastWriteTime(checkPath)
                 assDate = System.IO.File.GetLastWriteTime(checkPath).ToString("yyyy-MM-dd (HH:mm:ss)")
             End If
         Catch ex As Exception
