@@ -78,19 +78,19 @@ Class MainWindow
 
         ' Branches are tested in order, so the two named-edition checks must stay ahead of the
         ' generic branches. Windows 7 reports 6.1.
-        If (sMajor.ToString() = "6") And _
-            (sMinor.ToString = "1") And _
+        If (sMajor = "6") And _
+            (sMinor = "1") And _
             sWindowsVersion.Contains("Windows 7") Then
 
             WriteInfo("Hotfix Q2552896 installed")
 
-        ElseIf (sMajor.ToString() = "6") And _
-            (sMinor.ToString = "0") And _
+        ElseIf (sMajor = "6") And _
+            (sMinor = "0") And _
             sWindowsVersion.Contains("Windows Server 2008") Then
             WriteInfo("Hotfix Q2552896 installed")
 
-        ElseIf (sMajor.ToString() = "6") And _
-            (sMinor.ToString = "0") Then
+        ElseIf (sMajor = "6") And _
+            (sMinor = "0") Then
             WriteInfo("Service Pack installed")
         ElseIf CDbl(sMajor) >= 6.0 Then
             ' Lists adapter names through WMI, keeping only adapters that report a manufacturer.
